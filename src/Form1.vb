@@ -51,10 +51,10 @@ Public Class Form1
                 For rowIndex As Integer = 0 To sheet.LastRowNum
                     Dim row As IRow = sheet.GetRow(rowIndex)
                     If row IsNot Nothing Then
-                        ' Every row is scanned up to row 0's LastCellNum. NPOI's LastCellNum is
+                        ' Every row is scanned up to its own LastCellNum. NPOI's LastCellNum is
                         ' one past the last cell index, so the final index usually returns Nothing
                         ' and is skipped.
-                        For colIndex As Integer = 0 To sheet.GetRow(0).LastCellNum
+                        For colIndex As Integer = 0 To row.LastCellNum
                             Dim cell As ICell = row.GetCell(colIndex)
                             If cell IsNot Nothing Then
                                 ' Both ASCII spaces and full-width spaces (U+3000) are removed, so
