@@ -70,7 +70,13 @@ Public Class CalculateTests
         Next
         Assert.Null(Calculate("2", {"3000", "1"}))
         Assert.Equal({"已超过免费使用次数，犒劳小编一支烟，获取30天使用权！"}, messages)
-        Assert.True(Application.OpenForms.OfType(Of Form3)().Single().Visible)
+        Dim payment = Application.OpenForms.OfType(Of Form3)().Single()
+        Assert.True(payment.Visible)
+        ' 付款窗口在后台向网关下单（这里没有网关）；关上它时，它报错的消息框也照样点掉
+        Using Answering(Sub(box) Click(box, "OK"))
+            payment.Close()
+            WaitUntil(Function() False, 1)
+        End Using
     End Sub
 
     <Fact>
