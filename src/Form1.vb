@@ -24,93 +24,99 @@ Public Class Form1
         Form4.ShowDialog()
         OpenFileDialog1.Filter = "表格文件(*.xls;*.xlsx)|*.xls;*.xlsx"
         If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
-            Dim filePath As String = OpenFileDialog1.FileName
-            Using fs As New FileStream(filePath, FileMode.Open, FileAccess.Read)
-                Dim workbook As IWorkbook
-                ' The extension picks the reader: ".xls" (any case) opens as a legacy HSSF
-                ' workbook, and anything else is treated as an .xlsx XSSF workbook.
-                If Path.GetExtension(filePath).ToLower() = ".xls" Then
-                    workbook = New HSSFWorkbook(fs)
-                Else
-                    workbook = New XSSFWorkbook(fs, False)
-                End If
+            Try
+                Dim filePath As String = OpenFileDialog1.FileName
+                Using fs As New FileStream(filePath, FileMode.Open, FileAccess.Read)
+                    Dim workbook As IWorkbook
+                    ' The extension picks the reader: ".xls" (any case) opens as a legacy HSSF
+                    ' workbook, and anything else is treated as an .xlsx XSSF workbook.
+                    If Path.GetExtension(filePath).ToLower() = ".xls" Then
+                        workbook = New HSSFWorkbook(fs)
+                    Else
+                        workbook = New XSSFWorkbook(fs, False)
+                    End If
 
 
-                ' Only the first worksheet is read; other sheets are ignored.
-                Dim sheet As ISheet = workbook.GetSheetAt(0)
+                    ' Only the first worksheet is read; other sheets are ignored.
+                    Dim sheet As ISheet = workbook.GetSheetAt(0)
 
 
-                ' A zero index means a header was not found. Each header's data starts one row
-                ' below it. If neither "长度" (length) nor "数量" (quantity) appears, both columns
-                ' stay at index 0 and rows are imported from row 0.
-                Dim startRowIndex As Integer = 0
-                Dim startColIndex As Integer = 0
-                Dim quantityRowIndex As Integer = 0
-                Dim quantityColIndex As Integer = 0
+                    ' A zero index means a header was not found. Each header's data starts one row
+                    ' below it. If neither "长度" (length) nor "数量" (quantity) appears, both columns
+                    ' stay at index 0 and rows are imported from row 0.
+                    Dim startRowIndex As Integer = 0
+                    Dim startColIndex As Integer = 0
+                    Dim quantityRowIndex As Integer = 0
+                    Dim quantityColIndex As Integer = 0
 
-                For rowIndex As Integer = 0 To sheet.LastRowNum
-                    Dim row As IRow = sheet.GetRow(rowIndex)
-                    If row IsNot Nothing Then
-                        ' Every row is scanned up to its own LastCellNum. NPOI's LastCellNum is
-                        ' one past the last cell index, so the final index usually returns Nothing
-                        ' and is skipped.
-                        For colIndex As Integer = 0 To row.LastCellNum
-                            Dim cell As ICell = row.GetCell(colIndex)
-                            If cell IsNot Nothing Then
-                                ' Both ASCII spaces and full-width spaces (U+3000) are removed, so
-                                ' a header typed as "长 度" still matches.
-                                Dim cellValue As String = cell.ToString().Trim().Replace(" ", "").Replace(ChrW(&H3000), "")
-                                ' A substring match is used, so a header such as "下料长度" also
-                                ' counts. A later match replaces an earlier one until both headers
-                                ' have been seen.
-                                If cellValue.Contains("长度") Then
-                                    startRowIndex = rowIndex + 1
-                                    startColIndex = colIndex
+                    For rowIndex As Integer = 0 To sheet.LastRowNum
+                        Dim row As IRow = sheet.GetRow(rowIndex)
+                        If row IsNot Nothing Then
+                            ' Every row is scanned up to its own LastCellNum. NPOI's LastCellNum is
+                            ' one past the last cell index, so the final index usually returns Nothing
+                            ' and is skipped.
+                            For colIndex As Integer = 0 To row.LastCellNum
+                                Dim cell As ICell = row.GetCell(colIndex)
+                                If cell IsNot Nothing Then
+                                    ' Both ASCII spaces and full-width spaces (U+3000) are removed, so
+                                    ' a header typed as "长 度" still matches.
+                                    Dim cellValue As String = cell.ToString().Trim().Replace(" ", "").Replace(ChrW(&H3000), "")
+                                    ' A substring match is used, so a header such as "下料长度" also
+                                    ' counts. A later match replaces an earlier one until both headers
+                                    ' have been seen.
+                                    If cellValue.Contains("长度") Then
+                                        startRowIndex = rowIndex + 1
+                                        startColIndex = colIndex
+                                    End If
+                                    If cellValue.Contains("数量") Then
+                                        quantityRowIndex = rowIndex + 1
+                                        quantityColIndex = colIndex
+                                    End If
+
+                                    If startRowIndex <> 0 And quantityRowIndex <> 0 Then
+                                        Exit For
+                                    End If
                                 End If
-                                If cellValue.Contains("数量") Then
-                                    quantityRowIndex = rowIndex + 1
-                                    quantityColIndex = colIndex
-                                End If
-
-                                If startRowIndex <> 0 And quantityRowIndex <> 0 Then
-                                    Exit For
-                                End If
+                            Next
+                            ' Checked again here because the inner Exit For only leaves the column
+                            ' loop.
+                            If startRowIndex <> 0 And quantityRowIndex <> 0 Then
+                                Exit For
                             End If
-                        Next
-                        ' Checked again here because the inner Exit For only leaves the column
-                        ' loop.
-                        If startRowIndex <> 0 And quantityRowIndex <> 0 Then
-                            Exit For
                         End If
-                    End If
-                Next
+                    Next
 
 
-                ' The grid is rebuilt with exactly two columns, so Button1_Click can rely on cell
-                ' 0 being length and cell 1 being quantity.
-                DataGridView1.Rows.Clear()
-                DataGridView1.Columns.Clear()
-                DataGridView1.Columns.Add("col1", "长度")
-                DataGridView1.Columns.Add("col2", "数量")
+                    ' The grid is rebuilt with exactly two columns, so Button1_Click can rely on cell
+                    ' 0 being length and cell 1 being quantity.
+                    DataGridView1.Rows.Clear()
+                    DataGridView1.Columns.Clear()
+                    DataGridView1.Columns.Add("col1", "长度")
+                    DataGridView1.Columns.Add("col2", "数量")
 
 
-                ' Import stops at the first row where either the length cell or the quantity cell
-                ' is missing. Rows that do not exist at all are skipped rather than ending the
-                ' import.
-                For i As Integer = startRowIndex To sheet.LastRowNum
-                    Dim row As IRow = sheet.GetRow(i)
-                    If row IsNot Nothing Then
-                        Dim cell1 As ICell = row.GetCell(startColIndex)
-                        Dim cell2 As ICell = row.GetCell(quantityColIndex)
-                        If cell1 Is Nothing Or cell2 Is Nothing Then
-                            Exit For
+                    ' Import stops at the first row where either the length cell or the quantity cell
+                    ' is missing. Rows that do not exist at all are skipped rather than ending the
+                    ' import.
+                    For i As Integer = startRowIndex To sheet.LastRowNum
+                        Dim row As IRow = sheet.GetRow(i)
+                        If row IsNot Nothing Then
+                            Dim cell1 As ICell = row.GetCell(startColIndex)
+                            Dim cell2 As ICell = row.GetCell(quantityColIndex)
+                            If cell1 Is Nothing Or cell2 Is Nothing Then
+                                Exit For
+                            End If
+                            DataGridView1.Rows.Add(cell1.ToString(), cell2.ToString())
                         End If
-                        DataGridView1.Rows.Add(cell1.ToString(), cell2.ToString())
-                    End If
-                Next
-            End Using
+                    Next
+                End Using
 
-            MessageBox.Show("你选择的文件是：" & OpenFileDialog1.FileName)
+                MessageBox.Show("你选择的文件是：" & OpenFileDialog1.FileName)
+            Catch ex As Exception
+                ' A workbook that cannot be opened or read (locked by another program, damaged) is
+                ' reported like Button1_Click's errors, and the program stays open.
+                MessageBox.Show("错误：" & ex.Message & vbCrLf & "位置：Button3_Click")
+            End Try
         End If
     End Sub
 

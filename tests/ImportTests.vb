@@ -65,6 +65,29 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub ADamagedWorkbookIsReportedAndTheProgramStays()
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xlsx")
+        IO.File.WriteAllText(path, "不是表格")
+        Dim main = ShowMainForm()
+        Dim messages As New List(Of String)
+        Using Answering(Sub(dialog)
+                            If TypeOf dialog Is Form4 Then
+                                CType(dialog, Form4).Button1.PerformClick()
+                            ElseIf MessageText(dialog) Is Nothing Then
+                                ChooseFile(dialog, path)
+                            Else
+                                messages.Add(MessageText(dialog))
+                                Click(dialog, "OK")
+                            End If
+                        End Sub)
+            main.Button3.PerformClick()
+        End Using
+        IO.File.Delete(path)
+        Assert.StartsWith("错误：", messages.Single())
+        Assert.True(main.Visible)
+    End Sub
+
+    <Fact>
     Public Sub TheFormatReminderShowsTheSampleAndClosesOnKnowIt()
         Dim reminder = 线材下料排版.My.MyProject.Forms.Form4
         Dim picture As Image = Nothing
