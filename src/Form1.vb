@@ -97,7 +97,9 @@ Public Class Form1
 
                     ' Import stops at the first row where either the length cell or the quantity cell
                     ' is missing. Rows that do not exist at all are skipped rather than ending the
-                    ' import.
+                    ' import. A formula cell is evaluated in place, so its result is imported rather
+                    ' than its formula text.
+                    Dim evaluator As IFormulaEvaluator = workbook.GetCreationHelper().CreateFormulaEvaluator()
                     For i As Integer = startRowIndex To sheet.LastRowNum
                         Dim row As IRow = sheet.GetRow(i)
                         If row IsNot Nothing Then
@@ -106,7 +108,7 @@ Public Class Form1
                             If cell1 Is Nothing Or cell2 Is Nothing Then
                                 Exit For
                             End If
-                            DataGridView1.Rows.Add(cell1.ToString(), cell2.ToString())
+                            DataGridView1.Rows.Add(evaluator.EvaluateInCell(cell1).ToString(), evaluator.EvaluateInCell(cell2).ToString())
                         End If
                     Next
                 End Using

@@ -20,16 +20,22 @@ Public Class ImportTests
         If placed Then IO.File.Delete(picture)
     End Sub
 
-    ''' <summary>一张表：A1 单独一格标题，下面是 序号 | 长度 | 数量 的表头与三行数据。</summary>
+    ''' <summary>一张表：A1 单独一格标题，下面是 序号 | 长度 | 数量 的表头与三行数据（一个数量是公式 2*2）。</summary>
     Private Shared Function WriteCutList(workbook As IWorkbook, extension As String) As String
         Dim sheet = workbook.CreateSheet("清单")
         sheet.CreateRow(0).CreateCell(0).SetCellValue("下料清单")
-        Dim rows = {({"序号", "长度", "数量"}), ({"1", "3000", "2"}), ({"2", "1500", "4"}), ({"3", "820.5", "1"})}
+        Dim rows = {({"序号", "长度", "数量"}), ({"1", "3000", "2"}), ({"2", "1500", "=2*2"}), ({"3", "820.5", "1"})}
         For r = 0 To rows.Length - 1
             Dim row = sheet.CreateRow(r + 1)
             For c = 0 To 2
                 Dim number As Double
-                If Double.TryParse(rows(r)(c), number) Then row.CreateCell(c).SetCellValue(number) Else row.CreateCell(c).SetCellValue(rows(r)(c))
+                If rows(r)(c).StartsWith("=") Then
+                    row.CreateCell(c).SetCellFormula(rows(r)(c).Substring(1))
+                ElseIf Double.TryParse(rows(r)(c), number) Then
+                    row.CreateCell(c).SetCellValue(number)
+                Else
+                    row.CreateCell(c).SetCellValue(rows(r)(c))
+                End If
             Next
         Next
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & extension)
