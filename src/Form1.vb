@@ -225,7 +225,7 @@ Public Class Form1
 
             ' Each pass fills one bar from the remaining pieces and removes those pieces. The loop
             ' ends once a pass places nothing, which happens when every remaining padded piece is
-            ' longer than the stock. Those pieces are left out of JGFZ.
+            ' longer than the stock. Those pieces are left out of JGFZ, and a message says how many.
             While muban.Count > 0
                 Dim reslut As List(Of Single) = ZZJJQBCMBDZJ(muban, Xcl)
                 If reslut Is Nothing OrElse reslut.Count = 0 Then Exit While
@@ -242,6 +242,9 @@ Public Class Form1
                     Next
                 Next
             End While
+            If muban.Count > 0 Then
+                MessageBox.Show($"有 {muban.Count} 段下料长度加切缝超过型材长度 {Xcl}，未排入！")
+            End If
             ' The kerf is subtracted back out, and each piece is stored as the text "length,kerf"
             ' in newJGFZ.
             For Each zu In JGFZ

@@ -52,8 +52,8 @@ Public Class CalculateTests
     <Fact>
     Public Sub QuantitiesRepeatPiecesAndUnreadableRowsOrKerfFallBack()
         Dim preview = Calculate("x", {"2000", "3"}, {"abc", "2"}, {"1000", "0"}, {"7000", "1"})
-        Assert.Equal({"切缝值输入错误，已使用默认值 2"}, messages)
-        ' 7000 放不进 6000 的料，留在外面；2000×3 各加 2 的切缝，两根放一根料
+        ' 7000 放不进 6000 的料，留在外面并有提醒；2000×3 各加 2 的切缝，两根放一根料
+        Assert.Equal({"切缝值输入错误，已使用默认值 2", "有 1 段下料长度加切缝超过型材长度 6000，未排入！"}, messages)
         Assert.Equal("2000,2,2000,2 | 2000,2", Bars(preview))
     End Sub
 
