@@ -84,21 +84,23 @@ Public Class Form2
                 Using bodyFont As Font = New Font("宋体", 11)
                     For Each innerlist As List(Of Single) In JGFZ
                         Dim lineheight As Integer = 1  ' 标题占用的行数
-                        Dim valuesText As String = ""
-                        For Each value As Single In innerlist
-                            ' Builds the same "value, value" text that DrawPage draws, so its
-                            ' measured width estimates how many wrapped rows the bar will take.
-                            valuesText = valuesText & value.ToString("0.0") & ", "
+                        Dim textline As Integer = 0 ' 计算文本占用的行数
+                        Dim xoffset As Integer = 15 + 8
+                        For j As Integer = 0 To innerlist.Count - 1
+                            ' Measures and wraps each value exactly as DrawPage draws it (with its
+                            ' trailing ", ", a new row once x would pass 1075), so the rows counted
+                            ' here are the rows drawn. An empty bar costs only its title row.
+                            Dim val As String = innerlist(j).ToString("0.0")
+                            If j < innerlist.Count - 1 Then
+                                val += ", "
+                            End If
+                            Dim valWidth As Integer = CInt(g.MeasureString(val, bodyFont).Width)
+                            If j = 0 OrElse xoffset + valWidth > 1095 - 20 Then
+                                textline += 1
+                                xoffset = 15 + 8
+                            End If
+                            xoffset += valWidth
                         Next
-                        If valuesText.EndsWith(", ") Then
-                            valuesText = valuesText.TrimEnd(" "c, ","c)
-                        End If
-                        Dim textWidth As Single = g.MeasureString(valuesText, bodyFont).Width
-                        Dim maxWidth As Integer = 1060  ' 允许文本的最大宽度（像素）
-                        ' Each 1060 px of text counts as one row. A width of 2200 gives
-                        ' Ceiling(2.08) = 3 rows, plus 1 title row makes 4. An empty bar measures
-                        ' 0 and costs only its title row.
-                        Dim textline As Integer = CInt(Math.Ceiling(textWidth / maxWidth)) ' 计算文本占用的行数
                         Dim totalLines As Integer = lineheight + textline     ' 标题行数 + 数值行数
 
                         ' 判断是否需要分页：当前页无法容纳该段落
