@@ -301,7 +301,7 @@ Public Class Form2
                     Dim pdfHeight As Single = 580.5 * 1
 
                     Using fs As New FileStream(sfd.FileName, FileMode.Create)
-                        Dim pdfDoc As New iTextSharp.text.Document(New iTextSharp.text.Rectangle(pdfWidth, pdfHeight)) ' 非标准页面大小
+                        Dim pdfDoc As New iTextSharp.text.Document(New iTextSharp.text.Rectangle(pdfWidth, pdfHeight), 0, 0, 0, 0) ' 非标准页面大小
                         ' Binds a writer to the document and the stream, so content added after
                         ' Open is written to fs.
                         iTextSharp.text.pdf.PdfWriter.GetInstance(pdfDoc, fs)
@@ -323,8 +323,8 @@ Public Class Form2
                                 ' 设置图片的缩放比例（PDF的页面大小）
                                 pdfImage.ScaleAbsolute(pdfDoc.PageSize.Width, pdfDoc.PageSize.Height)
 
-                                ' The image has already been scaled to the full page size, so it
-                                ' covers the whole page.
+                                ' The image has already been scaled to the full page size and the
+                                ' document has no margins, so it covers the whole page.
                                 pdfImage.Alignment = iTextSharp.text.Element.ALIGN_CENTER
 
 
