@@ -10,7 +10,7 @@ Public Class Form3
     Protected Overrides ReadOnly Property CreateParams As CreateParams
         Get
             Dim cp As CreateParams = MyBase.CreateParams
-            cp.ExStyle = &H2000000
+            cp.ExStyle = cp.ExStyle Or &H2000000
             Return cp
         End Get
     End Property
@@ -108,13 +108,13 @@ Public Class Form3
         PictureBox1.Show()
         Try
             Dim waitCount As Integer = 0
-            ' 等待 _payUrl 被后台填充，最多等待约 ~10 秒（100ms * 100）
-            SyncLock _payUrlLock
-                While String.IsNullOrEmpty(_payUrl) AndAlso waitCount < 100
-                    Monitor.Wait(_payUrlLock, 100)
-                    waitCount += 1
-                End While
-            End SyncLock
+            ' 等待 _payUrl 被后台填充，最多等待约 ~10 秒（100ms * 100）；等待时照常处理窗口消息
+            While String.IsNullOrEmpty(_payUrl) AndAlso waitCount < 100
+                DelaySafe(100)
+                waitCount += 1
+            End While
+            ' 等待时窗口可能已被关掉
+            If IsDisposed Then Return
             If String.IsNullOrEmpty(_payUrl) Then
                 MessageBox.Show("等待支付链接超时，请检查网络或虎皮椒配置", "错误", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 timerAnimation.Stop()
