@@ -45,12 +45,11 @@ Public Class ImportTests
         Return path
     End Function
 
-    <Theory>
-    <InlineData(".xlsx")>
-    <InlineData(".xls")>
-    Public Sub ImportFillsTheGridFromTheHeadersColumns(extension As String)
-        Dim path = WriteCutList(If(extension = ".xls", CType(New HSSFWorkbook(), IWorkbook), New XSSFWorkbook()), extension)
-        Dim main = ShowMainForm()
+    ''' <summary>
+    ''' 点“导入表格数据”：Form4 点“知道了”，文件对话框里选 path，消息框记下正文到 messages 后点 OK。
+    ''' 返回依次弹出的对话框的标题。
+    ''' </summary>
+    Private Shared Function Import(main As Form1, path As String, messages As List(Of String)) As List(Of String)
         Dim shown As New List(Of String)
         Using Answering(Sub(dialog)
                             shown.Add(dialog.Text)
@@ -59,11 +58,22 @@ Public Class ImportTests
                             ElseIf MessageText(dialog) Is Nothing Then
                                 ChooseFile(dialog, path)
                             Else
+                                messages.Add(MessageText(dialog))
                                 Click(dialog, "OK")
                             End If
                         End Sub)
             main.Button3.PerformClick()
         End Using
+        Return shown
+    End Function
+
+    <Theory>
+    <InlineData(".xlsx")>
+    <InlineData(".xls")>
+    Public Sub ImportFillsTheGridFromTheHeadersColumns(extension As String)
+        Dim path = WriteCutList(If(extension = ".xls", CType(New HSSFWorkbook(), IWorkbook), New XSSFWorkbook()), extension)
+        Dim main = ShowMainForm()
+        Dim shown = Import(main, path, New List(Of String))
         IO.File.Delete(path)
         Assert.Equal({"导入表格格式提醒", "Open", ""}, shown)
         Dim cells = main.DataGridView1.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(Function(r) r.Cells(0).Value & "×" & r.Cells(1).Value)
@@ -76,18 +86,7 @@ Public Class ImportTests
         IO.File.WriteAllText(path, "不是表格")
         Dim main = ShowMainForm()
         Dim messages As New List(Of String)
-        Using Answering(Sub(dialog)
-                            If TypeOf dialog Is Form4 Then
-                                CType(dialog, Form4).Button1.PerformClick()
-                            ElseIf MessageText(dialog) Is Nothing Then
-                                ChooseFile(dialog, path)
-                            Else
-                                messages.Add(MessageText(dialog))
-                                Click(dialog, "OK")
-                            End If
-                        End Sub)
-            main.Button3.PerformClick()
-        End Using
+        Import(main, path, messages)
         IO.File.Delete(path)
         Assert.StartsWith("错误：", messages.Single())
         Assert.True(main.Visible)
