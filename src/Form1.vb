@@ -9,10 +9,10 @@ Imports NPOI.XSSF.UserModel
 
 Public Class Form1
 
-    Public XingGLX As String = ""
-    Public XingCCD As Single = 0
-    Public JGFZ As New List(Of List(Of Single))
-    Public newJGFZ As New List(Of List(Of String))
+    Public profileSpec As String = ""
+    Public stockLength As Single = 0
+    Public bars As New List(Of List(Of Single))
+    Public barTexts As New List(Of List(Of String))
 
     ''' <summary>
     ''' Shows Form4 modally before the file dialog, so the file picker only opens once Form4 is
@@ -144,13 +144,13 @@ Public Class Form1
             End If
 
 
-            XingGLX = ComboBox1.Text & ComboBox2.Text
-            If String.IsNullOrWhiteSpace(XingGLX) Then
+            profileSpec = ComboBox1.Text & ComboBox2.Text
+            If String.IsNullOrWhiteSpace(profileSpec) Then
                 MessageBox.Show("请选择型钢类型与型号大小")
                 Exit Sub
             End If
 
-            If XingCCD <= 0 Then
+            If stockLength <= 0 Then
                 MessageBox.Show("请选择有效长度")
                 Exit Sub
             End If
@@ -189,12 +189,12 @@ Public Class Form1
 
             ' Each length is repeated by its quantity. For example, length 1500 with quantity 3
             ' becomes 1500, 1500, 1500.
-            Dim Shuju1 As New List(Of Single)
+            Dim pieces As New List(Of Single)
             For i = 0 To rawLengths.Count - 1
                 Dim len As Single = rawLengths(i)
                 Dim qty As Integer = rawQuantities(i)
                 For j = 1 To qty
-                    Shuju1.Add(len)
+                    pieces.Add(len)
                 Next
             Next
 
@@ -208,77 +208,77 @@ Public Class Form1
             Else
                 MessageBox.Show("切缝值输入错误，已使用默认值 2")
             End If
-            Dim lianwang111 As Single = cuttingOffset
+            Dim kerf As Single = cuttingOffset
 
 
             ' Each piece is padded by one kerf width, so it uses length plus kerf of a bar. With a
             ' kerf of 2, a 1500 piece becomes 1502.
-            Dim muban As New List(Of Single)
-            For Each liandong In Shuju1
-                muban.Add(liandong + lianwang111)
+            Dim paddedPieces As New List(Of Single)
+            For Each piece In pieces
+                paddedPieces.Add(piece + kerf)
             Next
 
 
-            JGFZ.Clear()
-            newJGFZ.Clear()
-            Dim Xcl As Single = XingCCD
+            bars.Clear()
+            barTexts.Clear()
+            Dim Xcl As Single = stockLength
 
             ' Each pass fills one bar from the remaining pieces and removes those pieces. The loop
             ' ends once a pass places nothing, which happens when every remaining padded piece is
-            ' longer than the stock. Those pieces are left out of JGFZ, and a message says how many.
-            While muban.Count > 0
-                Dim reslut As List(Of Single) = ZZJJQBCMBDZJ(muban, Xcl)
-                If reslut Is Nothing OrElse reslut.Count = 0 Then Exit While
-                JGFZ.Add(New List(Of Single)(reslut))
+            ' longer than the stock. Those pieces are left out of bars, and a message says how many.
+            While paddedPieces.Count > 0
+                Dim packed As List(Of Single) = PackOneBar(paddedPieces, Xcl)
+                If packed Is Nothing OrElse packed.Count = 0 Then Exit While
+                bars.Add(New List(Of Single)(packed))
 
-                For Each val As Single In reslut
-                    For i As Integer = muban.Count - 1 To 0 Step -1
+                For Each val As Single In packed
+                    For i As Integer = paddedPieces.Count - 1 To 0 Step -1
                         ' One matching element is removed per chosen value, using the same 0.001
                         ' tolerance, so duplicate lengths are consumed one per occurrence.
-                        If Math.Abs(muban(i) - val) < 0.001 Then
-                            muban.RemoveAt(i)
+                        If Math.Abs(paddedPieces(i) - val) < 0.001 Then
+                            paddedPieces.RemoveAt(i)
                             Exit For
                         End If
                     Next
                 Next
             End While
-            If muban.Count > 0 Then
-                MessageBox.Show($"有 {muban.Count} 段下料长度加切缝超过型材长度 {Xcl}，未排入！")
+            If paddedPieces.Count > 0 Then
+                MessageBox.Show($"有 {paddedPieces.Count} 段下料长度加切缝超过型材长度 {Xcl}，未排入！")
             End If
             ' The kerf is subtracted back out, and each piece is stored as the text "length,kerf"
-            ' in newJGFZ.
-            For Each zu In JGFZ
+            ' in barTexts.
+            For Each bar In bars
                 Dim temp As New List(Of String)
-                For Each val As Single In zu
-                    Dim org As Single = val - lianwang111
-                    temp.Add($"{org},{lianwang111}")
+                For Each val As Single In bar
+                    Dim org As Single = val - kerf
+                    temp.Add($"{org},{kerf}")
                 Next
-                newJGFZ.Add(temp)
+                barTexts.Add(temp)
             Next
 
             ' 转换为List(Of List(Of Single))，每组[原始值, 切缝值]
-            JGFZ.Clear()
-            ' newJGFZ is flattened back into JGFZ as alternating values [length, kerf, length,
+            bars.Clear()
+            ' barTexts is flattened back into bars as alternating values [length, kerf, length,
             ' kerf, ...] for each bar. A text part that does not parse becomes 0.
-            For Each zu In newJGFZ
+            For Each bar In barTexts
                 Dim singleList As New List(Of Single)
-                For Each str As String In zu
+                For Each str As String In bar
                     Dim parts = str.Split(","c)
                     Dim orgVal As Single = 0
                     If parts.Length > 0 Then Single.TryParse(parts(0).Trim(), orgVal)
                     singleList.Add(orgVal)
-                    singleList.Add(lianwang111)
+                    singleList.Add(kerf)
                 Next
-                JGFZ.Add(singleList)
+                bars.Add(singleList)
             Next
 
 
             ' Each click opens a new Form2 and passes it the grouped bars, the profile text and
             ' the stock length.
             Dim f2 As New Form2()
-            f2.JGFZ = JGFZ
-            f2.XingGLX = XingGLX
-            f2.XingCCD = XingCCD
+            f2.bars = bars
+            f2.profileSpec = profileSpec
+            f2.stockLength = stockLength
             f2.Show()
         Catch ex As Exception
             ' Any exception in the pipeline is shown to the user together with the handler's name,
@@ -293,22 +293,22 @@ Public Class Form1
     ''' with pieces 3002, 2502, 1002 and 402 takes 3002 (5504 after 2502), skips 1002 (6506 would
     ''' exceed 6000), then takes 402 (5906), giving {3002, 2502, 402}.
     ''' </summary>
-    Private Function ZZJJQBCMBDZJ(Shuju111 As List(Of Single), MuBiao111 As Single) As List(Of Single)
-        Dim Shuju11 As New List(Of Single)(Shuju111)
+    Private Function PackOneBar(pieces As List(Of Single), barLength As Single) As List(Of Single)
+        Dim sorted As New List(Of Single)(pieces)
         ' Sort followed by Reverse gives descending order, so the longest pieces are placed first.
-        Shuju11.Sort()
-        Shuju11.Reverse()
-        Dim RESLUT11 As New List(Of Single)
-        Dim LJHUI11 As Single = 0
-        For Each convalie As Single In Shuju11
+        sorted.Sort()
+        sorted.Reverse()
+        Dim chosen As New List(Of Single)
+        Dim usedLength As Single = 0
+        For Each piece As Single In sorted
             ' The 0.001 tolerance lets pieces that add up to exactly the stock length fit despite
             ' Single rounding.
-            If LJHUI11 + convalie <= MuBiao111 + 0.001 Then
-                RESLUT11.Add(convalie)
-                LJHUI11 += convalie
+            If usedLength + piece <= barLength + 0.001 Then
+                chosen.Add(piece)
+                usedLength += piece
             End If
         Next
-        Return RESLUT11
+        Return chosen
     End Function
 
 
@@ -365,28 +365,28 @@ Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Sets XingGLX to the size text alone. Button1_Click rebuilds it from both combo boxes before
-    ''' using it.
+    ''' Sets profileSpec to the size text alone. Button1_Click rebuilds it from both combo boxes
+    ''' before using it.
     ''' </summary>
     Private Sub ComboBox2_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox2.SelectedIndexChanged
-        XingGLX = ComboBox2.Text
+        profileSpec = ComboBox2.Text
     End Sub
 
     ''' <summary>
     ''' Keeps only digits and dots from the length text, so "6000mm" parses as 6000. If the text is
-    ''' empty, the previous XingCCD is kept. If nothing parses, XingCCD becomes 0, which makes
-    ''' Button1_Click refuse to run.
+    ''' empty, the previous stockLength is kept. If nothing parses, stockLength becomes 0, which
+    ''' makes Button1_Click refuse to run.
     ''' </summary>
     Private Sub ComboBox3_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox3.SelectedIndexChanged
         If Not String.IsNullOrEmpty(ComboBox3.Text) Then
             Dim lengthText As String = ComboBox3.Text
             Dim pureNumberString As String = New String(lengthText.Where(Function(c) Char.IsDigit(c) OrElse c = "."c).ToArray())
 
-            If Single.TryParse(pureNumberString, XingCCD) Then
-                XingCCD = XingCCD
+            If Single.TryParse(pureNumberString, stockLength) Then
+                stockLength = stockLength
             Else
                 MessageBox.Show("无法提取有效的数字，请检查输入格式。")
-                XingCCD = 0
+                stockLength = 0
             End If
         End If
     End Sub
@@ -411,7 +411,7 @@ Public Class Form1
         ComboBox1.SelectedIndex = 0
         ' Runs after the cascade above, so the starting stock length is always 6000, whatever
         ' ComboBox3 handed back.
-        XingCCD = 6000
+        stockLength = 6000
     End Sub
 
     ''' <summary>
@@ -475,13 +475,13 @@ Public Class Form1
                 ComboBox3.Items.AddRange(New String() {"12500", "25000"})
         End Select
         ' Selecting the first entries raises the ComboBox2 and ComboBox3 handlers, which refresh
-        ' XingGLX and XingCCD.
+        ' profileSpec and stockLength.
         If ComboBox2.Items.Count > 0 Then ComboBox2.SelectedIndex = 0
         If ComboBox3.Items.Count > 0 Then ComboBox3.SelectedIndex = 0
     End Sub
 
     ''' <summary>
-    ''' Empties the grid and restores its two columns. Results already computed in JGFZ are left
+    ''' Empties the grid and restores its two columns. Results already computed in bars are left
     ''' untouched.
     ''' </summary>
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click

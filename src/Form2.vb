@@ -7,16 +7,16 @@ Public Class Form2
     ''' Set by the caller before the form is shown, because Load reads it. Each inner list holds the
     ''' piece lengths cut from one stock bar, and their sum is printed as that bar's used length.
     ''' </summary>
-    Public JGFZ As New List(Of List(Of Single))   ' 外部传入的排版结果数据
-    Public XingGLX As String = ""                  ' 型钢规格（用于标题和文件名）
+    Public bars As New List(Of List(Of Single))   ' 外部传入的排版结果数据
+    Public profileSpec As String = ""              ' 型钢规格（用于标题和文件名）
     ''' <summary>
     ''' Stock bar length. Each bar's leftover is this minus the sum of its pieces, so 6000 with
     ''' pieces 2500, 2500 and 900 prints 总长 5900.0 and 余料 100.0.
     ''' </summary>
-    Public XingCCD As Single = 0                   ' 原始长度（单位：mm）
+    Public stockLength As Single = 0               ' 原始长度（单位：mm）
     ''' <summary>
     ''' Holds one entry per page, each a list of bars. The bars are the same list objects as in
-    ''' JGFZ, not copies.
+    ''' the bars field, not copies.
     ''' </summary>
     Public pagedData As New List(Of List(Of List(Of Single)))  ' 分页后的数据
     Private curLineNo As Integer = 1               ' 预览时的当前行号
@@ -66,7 +66,7 @@ Public Class Form2
         curLineNo_Render = 1
         pageStartLineNo.Clear()
 
-        If JGFZ Is Nothing OrElse JGFZ.Count = 0 Then
+        If bars Is Nothing OrElse bars.Count = 0 Then
             ' pagedData is empty at this point, so DrawPage returns at its range check and no
             ' image is drawn.
             DrawPage(0)
@@ -82,9 +82,9 @@ Public Class Form2
         Using bmp As New Bitmap(1, 1)
             Using g As Graphics = Graphics.FromImage(bmp)
                 Using bodyFont As Font = New Font("宋体", 11)
-                    For Each innerlist As List(Of Single) In JGFZ
-                        Dim lineheight As Integer = 1  ' 标题占用的行数
-                        Dim textline As Integer = 0 ' 计算文本占用的行数
+                    For Each innerlist As List(Of Single) In bars
+                        Dim titleLines As Integer = 1  ' 标题占用的行数
+                        Dim valueLines As Integer = 0 ' 计算文本占用的行数
                         Dim xoffset As Integer = 15 + 8
                         For j As Integer = 0 To innerlist.Count - 1
                             ' Measures and wraps each value exactly as DrawPage draws it (with its
@@ -96,12 +96,12 @@ Public Class Form2
                             End If
                             Dim valWidth As Integer = CInt(g.MeasureString(val, bodyFont).Width)
                             If j = 0 OrElse xoffset + valWidth > 1095 - 20 Then
-                                textline += 1
+                                valueLines += 1
                                 xoffset = 15 + 8
                             End If
                             xoffset += valWidth
                         Next
-                        Dim totalLines As Integer = lineheight + textline     ' 标题行数 + 数值行数
+                        Dim totalLines As Integer = titleLines + valueLines     ' 标题行数 + 数值行数
 
                         ' 判断是否需要分页：当前页无法容纳该段落
                         If usedLines + totalLines > 22 Then
@@ -164,7 +164,7 @@ Public Class Form2
 
                 ' ========== 绘制标题 ==========
                 Using titleFont As New Font("宋体", 20, FontStyle.Bold)
-                    g.DrawString($"{XingGLX} * {XingCCD}", titleFont, Brushes.Black, 15, 10)
+                    g.DrawString($"{profileSpec} * {stockLength}", titleFont, Brushes.Black, 15, 10)
                 End Using
 
                 ' ========== 绘制正文内容 ==========
@@ -195,7 +195,7 @@ Public Class Form2
                         End If
                         Dim lineSum = innerlist.Sum(Function(s) s)
                         ' 生成标题文本：序号、总长、余料
-                        Dim titleText As String = $"{lineNo}：总长：{lineSum.ToString("0.0")}  余料：{(XingCCD - lineSum).ToString("0.0")}"
+                        Dim titleText As String = $"{lineNo}：总长：{lineSum.ToString("0.0")}  余料：{(stockLength - lineSum).ToString("0.0")}"
                         ' The title row sits at the left margin. The value rows below it are
                         ' indented a further 8 px.
                         g.DrawString(titleText, bodyFont, Brushes.Black, leftMargin, y)
@@ -292,7 +292,7 @@ Public Class Form2
             ' The length is joined straight after the spec with no separator, followed by a
             ' timestamp that uses hyphens in the time part, since colons cannot appear in Windows
             ' file names.
-            sfd.FileName = XingGLX & XingCCD & DateTime.Now.ToString("yyyy-MM-dd HH-mm-ss")
+            sfd.FileName = profileSpec & stockLength & DateTime.Now.ToString("yyyy-MM-dd HH-mm-ss")
 
             If sfd.ShowDialog() = DialogResult.OK Then
                 Try
@@ -373,7 +373,7 @@ Public Class Form2
 
                 ' ========== 绘制标题 ==========
                 Using titleFont As New Font("宋体", 20, FontStyle.Bold)
-                    g.DrawString($"{XingGLX} * {XingCCD}", titleFont, Brushes.Black, 15, 10)
+                    g.DrawString($"{profileSpec} * {stockLength}", titleFont, Brushes.Black, 15, 10)
                 End Using
 
                 ' ========== 绘制正文内容 ==========
@@ -402,7 +402,7 @@ Public Class Form2
 
                         Dim lineSum = innerlist.Sum(Function(s) s)
                         ' 生成标题文本：序号、总长、余料
-                        Dim titleText As String = $"{lineNo}：总长：{lineSum.ToString("0.0")}  余料：{(XingCCD - lineSum).ToString("0.0")}"
+                        Dim titleText As String = $"{lineNo}：总长：{lineSum.ToString("0.0")}  余料：{(stockLength - lineSum).ToString("0.0")}"
                         g.DrawString(titleText, bodyFont, Brushes.Black, leftMargin, y)
                         Dim xoffset = leftMargin + 8 ' x 偏移
                         y += lineHeight

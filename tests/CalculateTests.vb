@@ -35,16 +35,16 @@ Public Class CalculateTests
     End Function
 
     Private Shared Function Bars(preview As Form2) As String
-        Return String.Join(" | ", preview.JGFZ.Select(Function(bar) String.Join(",", bar)))
+        Return String.Join(" | ", preview.bars.Select(Function(bar) String.Join(",", bar)))
     End Function
 
     <Fact>
     Public Sub CalculationPacksPiecesPaddedByTheKerfIntoBars()
         Dim preview = Calculate("2", {"3000", "1"}, {"2500", "1"}, {"1000", "1"}, {"400", "1"})
         Assert.Equal("3000,2,2500,2,400,2 | 1000,2", Bars(preview))
-        Assert.Equal(5906.0F, preview.JGFZ(0).Sum())
-        Assert.Equal(94.0F, preview.XingCCD - preview.JGFZ(0).Sum())
-        Assert.Equal("槽钢5", preview.XingGLX)
+        Assert.Equal(5906.0F, preview.bars(0).Sum())
+        Assert.Equal(94.0F, preview.stockLength - preview.bars(0).Sum())
+        Assert.Equal("槽钢5", preview.profileSpec)
         Assert.False(preview.Button2.Visible)
         Assert.Empty(messages)
     End Sub

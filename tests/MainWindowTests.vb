@@ -17,7 +17,7 @@ Public Class MainWindowTests
         Assert.Equal("槽钢", main.ComboBox1.Text)
         Assert.Equal("5", main.ComboBox2.Text)
         Assert.Equal("6000", main.ComboBox3.Text)
-        Assert.Equal(6000.0F, main.XingCCD)
+        Assert.Equal(6000.0F, main.stockLength)
     End Sub
 
     <Fact>
@@ -26,11 +26,11 @@ Public Class MainWindowTests
         main.ComboBox1.SelectedItem = "轨道钢"
         Assert.Equal("9kg/m", main.ComboBox2.Items(0))
         Assert.Equal({"12500", "25000"}, main.ComboBox3.Items.Cast(Of String)())
-        Assert.Equal(12500.0F, main.XingCCD)
+        Assert.Equal(12500.0F, main.stockLength)
         main.ComboBox2.SelectedIndex = 2
-        Assert.Equal("15kg/m", main.XingGLX)
+        Assert.Equal("15kg/m", main.profileSpec)
         main.ComboBox3.SelectedIndex = 1
-        Assert.Equal(25000.0F, main.XingCCD)
+        Assert.Equal(25000.0F, main.stockLength)
     End Sub
 
     <Fact>
