@@ -208,26 +208,24 @@ Public Class Form1
             Else
                 MessageBox.Show("切缝值输入错误，已使用默认值 2")
             End If
-            Dim kerf As Single = cuttingOffset
 
 
             ' Each piece is padded by one kerf width, so it uses length plus kerf of a bar. With a
             ' kerf of 2, a 1500 piece becomes 1502.
             Dim paddedPieces As New List(Of Single)
             For Each piece In pieces
-                paddedPieces.Add(piece + kerf)
+                paddedPieces.Add(piece + cuttingOffset)
             Next
 
 
             bars.Clear()
             barTexts.Clear()
-            Dim Xcl As Single = stockLength
 
             ' Each pass fills one bar from the remaining pieces and removes those pieces. The loop
             ' ends once a pass places nothing, which happens when every remaining padded piece is
             ' longer than the stock. Those pieces are left out of bars, and a message says how many.
             While paddedPieces.Count > 0
-                Dim packed As List(Of Single) = PackOneBar(paddedPieces, Xcl)
+                Dim packed As List(Of Single) = PackOneBar(paddedPieces, stockLength)
                 If packed Is Nothing OrElse packed.Count = 0 Then Exit While
                 bars.Add(New List(Of Single)(packed))
 
@@ -243,15 +241,15 @@ Public Class Form1
                 Next
             End While
             If paddedPieces.Count > 0 Then
-                MessageBox.Show($"有 {paddedPieces.Count} 段下料长度加切缝超过型材长度 {Xcl}，未排入！")
+                MessageBox.Show($"有 {paddedPieces.Count} 段下料长度加切缝超过型材长度 {stockLength}，未排入！")
             End If
             ' The kerf is subtracted back out, and each piece is stored as the text "length,kerf"
             ' in barTexts.
             For Each bar In bars
                 Dim temp As New List(Of String)
                 For Each val As Single In bar
-                    Dim org As Single = val - kerf
-                    temp.Add($"{org},{kerf}")
+                    Dim org As Single = val - cuttingOffset
+                    temp.Add($"{org},{cuttingOffset}")
                 Next
                 barTexts.Add(temp)
             Next
@@ -267,7 +265,7 @@ Public Class Form1
                     Dim orgVal As Single = 0
                     If parts.Length > 0 Then Single.TryParse(parts(0).Trim(), orgVal)
                     singleList.Add(orgVal)
-                    singleList.Add(kerf)
+                    singleList.Add(cuttingOffset)
                 Next
                 bars.Add(singleList)
             Next
@@ -382,9 +380,7 @@ Public Class Form1
             Dim lengthText As String = ComboBox3.Text
             Dim pureNumberString As String = New String(lengthText.Where(Function(c) Char.IsDigit(c) OrElse c = "."c).ToArray())
 
-            If Single.TryParse(pureNumberString, stockLength) Then
-                stockLength = stockLength
-            Else
+            If Not Single.TryParse(pureNumberString, stockLength) Then
                 MessageBox.Show("无法提取有效的数字，请检查输入格式。")
                 stockLength = 0
             End If

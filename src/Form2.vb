@@ -193,7 +193,7 @@ Public Class Form2
                             ' 预留页面底部的行，防止内容与页码重叠
                             Exit For
                         End If
-                        Dim lineSum = innerlist.Sum(Function(s) s)
+                        Dim lineSum = innerlist.Sum()
                         ' 生成标题文本：序号、总长、余料
                         Dim titleText As String = $"{lineNo}：总长：{lineSum.ToString("0.0")}  余料：{(stockLength - lineSum).ToString("0.0")}"
                         ' The title row sits at the left margin. The value rows below it are
@@ -297,8 +297,8 @@ Public Class Form2
             If sfd.ShowDialog() = DialogResult.OK Then
                 Try
                     ' 设置 PDF 页面大小（单位：磅）
-                    Dim pdfWidth As Single = 821.25 * 1
-                    Dim pdfHeight As Single = 580.5 * 1
+                    Dim pdfWidth As Single = 821.25
+                    Dim pdfHeight As Single = 580.5
 
                     Using fs As New FileStream(sfd.FileName, FileMode.Create)
                         Dim pdfDoc As New iTextSharp.text.Document(New iTextSharp.text.Rectangle(pdfWidth, pdfHeight), 0, 0, 0, 0) ' 非标准页面大小
@@ -400,7 +400,7 @@ Public Class Form2
                             Exit For
                         End If
 
-                        Dim lineSum = innerlist.Sum(Function(s) s)
+                        Dim lineSum = innerlist.Sum()
                         ' 生成标题文本：序号、总长、余料
                         Dim titleText As String = $"{lineNo}：总长：{lineSum.ToString("0.0")}  余料：{(stockLength - lineSum).ToString("0.0")}"
                         g.DrawString(titleText, bodyFont, Brushes.Black, leftMargin, y)
