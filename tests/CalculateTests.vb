@@ -100,14 +100,7 @@ Public Class CalculateTests
     Public Sub SavingWritesOnePdfPagePerPreviewPageAndCloses()
         Dim preview = Calculate("0", Enumerable.Repeat({"5000", "1"}, 12).ToArray())
         Dim pdf = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".pdf")
-        Using Answering(Sub(dialog)
-                            If MessageText(dialog) Is Nothing Then
-                                ChooseFile(dialog, pdf)
-                            Else
-                                messages.Add(MessageText(dialog))
-                                Click(dialog, "OK")
-                            End If
-                        End Sub)
+        Using Answering(Sub(dialog) ChooseFileOrNoteMessage(dialog, pdf, messages))
             preview.Button1.PerformClick()
         End Using
         Assert.Equal({"PDF 保存成功！路径：" & pdf}, messages)

@@ -55,11 +55,8 @@ Public Class ImportTests
                             shown.Add(dialog.Text)
                             If TypeOf dialog Is Form4 Then
                                 CType(dialog, Form4).Button1.PerformClick()
-                            ElseIf MessageText(dialog) Is Nothing Then
-                                ChooseFile(dialog, path)
                             Else
-                                messages.Add(MessageText(dialog))
-                                Click(dialog, "OK")
+                                ChooseFileOrNoteMessage(dialog, path, messages)
                             End If
                         End Sub)
             main.Button3.PerformClick()

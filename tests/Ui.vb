@@ -63,6 +63,16 @@ Module Ui
         Click(dialog, If(dialog.Text = "Open", "Open", "Save"))
     End Sub
 
+    ''' <summary>文件对话框填上 path 确认；消息框记下正文再点 OK。</summary>
+    Sub ChooseFileOrNoteMessage(dialog As Form, path As String, messages As List(Of String))
+        If MessageText(dialog) Is Nothing Then
+            ChooseFile(dialog, path)
+        Else
+            messages.Add(MessageText(dialog))
+            Click(dialog, "OK")
+        End If
+    End Sub
+
     ''' <summary>关掉测试打开的所有窗体。</summary>
     Sub CloseAll()
         For Each open In Application.OpenForms.Cast(Of Form)().ToList()
