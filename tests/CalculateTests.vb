@@ -69,10 +69,12 @@ Public Class CalculateTests
             Assert.NotNull(Calculate("2", {"3000", "1"}))
         Next
         Assert.Null(Calculate("2", {"3000", "1"}))
-        Assert.Equal({"已超过免费使用次数，犒劳小编一支烟，获取30天使用权！"}, messages)
+        ' 付款窗口在后台向网关下单（这里没有网关）；它报连接失败的消息框早晚不定，可能已在上面点掉
+        Assert.Equal("已超过免费使用次数，犒劳小编一支烟，获取30天使用权！", messages(0))
+        Assert.All(messages.Skip(1), Sub(text) Assert.StartsWith("后台申请支付链接失败", text))
         Dim payment = Application.OpenForms.OfType(Of Form3)().Single()
         Assert.True(payment.Visible)
-        ' 付款窗口在后台向网关下单（这里没有网关）；关上它时，它报错的消息框也照样点掉
+        ' 关上它时，还没弹出的报错消息框也照样点掉
         Using Answering(Sub(box) Click(box, "OK"))
             payment.Close()
             WaitUntil(Function() False, 1)
