@@ -24,10 +24,7 @@ Public Class CalculateTests
             main.DataGridView1.Rows.Add(row)
         Next
         Dim before = Application.OpenForms.OfType(Of Form2)().ToList()
-        Using Answering(Sub(box)
-                            messages.Add(MessageText(box))
-                            Click(box, "OK")
-                        End Sub)
+        Using Answering(Sub(box) NoteMessage(box, messages))
             main.Button1.PerformClick()
             WaitUntil(Function() Application.OpenForms.OfType(Of Form).All(Function(f) Not f.Modal), 5)
         End Using

@@ -43,10 +43,7 @@ Public Class PaymentTests
     ''' <summary>像程序那样打开付款窗口（My.Forms 的 Form3），消息框记下正文后点 OK，直到 done 成立。</summary>
     Private Function OpenPayment(done As Func(Of Form3, Boolean)) As Form3
         Dim payment = 线材下料排版.My.MyProject.Forms.Form3
-        Using Answering(Sub(box)
-                            messages.Add(MessageText(box))
-                            Click(box, "OK")
-                        End Sub)
+        Using Answering(Sub(box) NoteMessage(box, messages))
             payment.Show()
             WaitUntil(Function() done(payment), 30)
         End Using

@@ -63,13 +63,18 @@ Module Ui
         Click(dialog, If(dialog.Text = "Open", "Open", "Save"))
     End Sub
 
+    ''' <summary>消息框：把正文记到 messages，再点 OK。</summary>
+    Sub NoteMessage(box As Form, messages As List(Of String))
+        messages.Add(MessageText(box))
+        Click(box, "OK")
+    End Sub
+
     ''' <summary>文件对话框填上 path 确认；消息框记下正文再点 OK。</summary>
     Sub ChooseFileOrNoteMessage(dialog As Form, path As String, messages As List(Of String))
         If MessageText(dialog) Is Nothing Then
             ChooseFile(dialog, path)
         Else
-            messages.Add(MessageText(dialog))
-            Click(dialog, "OK")
+            NoteMessage(dialog, messages)
         End If
     End Sub
 
